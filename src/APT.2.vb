@@ -16,6 +16,41 @@ Partial Public Class APT
         Return value.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Function
 
+    ' Posts each bill of bills.json whose Date is the date in TBdate, one after another.
+    Private Async Sub btnBillsPost_Click(sender As Object, e As EventArgs) Handles btnBillsPost.Click
+        Dim web As WebView2 = ActiveWebView
+        If web Is Nothing OrElse web.CoreWebView2 Is Nothing Then Return
+
+        btnBillsPost.Enabled = False
+        btnBillsPost.Text = "Processing..."
+
+        Try
+            Dim json As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bills.json"))
+            Dim bills = New JavaScriptSerializer().Deserialize(Of List(Of Dictionary(Of String, String)))(json).
+                Where(Function(b) b("Date") = TBdate.Text.Trim()).ToList()
+            If bills.Count = 0 Then
+                MessageBox.Show("No bills found for " & TBdate.Text & ".", "APT Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return
+            End If
+
+            Dim posted As Integer = 0
+            For Each bill In bills
+                If Not Await WaitForPageReady(web, 30) Then
+                    MessageBox.Show("The bill page did not become ready. " & posted & " bill(s) posted.", "APT Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Return
+                End If
+                Await ProcessSingleBill(web, bill("Remarks"), bill("GLCode"), bill("Amount"))
+                posted += 1
+            Next
+            MessageBox.Show(posted & " bill(s) posted.", "APT Notice", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Catch ex As Exception
+            MessageBox.Show("Error processing Bills Post: " & ex.Message, "APT Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            btnBillsPost.Enabled = True
+            btnBillsPost.Text = "Bills Post"
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Runs the steps as separate scripts. ExecuteScriptAsync does not wait for the promise an
     ''' async function returns, so each Task.Delay must outlast the timers inside the script before

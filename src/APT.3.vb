@@ -355,6 +355,11 @@ Partial Public Class APT
     })();
     "
         Dim inspection As String = Await web.CoreWebView2.ExecuteScriptAsync(script)
+        ShowInspectionDialog("Close Bag Inspection", Regex.Unescape(inspection.Trim(""""c)))
     End Function
+
+    Private Async Sub btnInspectCloseBag_Click(sender As Object, e As EventArgs) Handles btnInspectCloseBag.Click
+        Await InspectPageButtons(ActiveWebView)
+    End Sub
 
 End Class

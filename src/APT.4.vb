@@ -113,4 +113,15 @@ Partial Public Class APT
             btnInspectPage.Text = "Inspect Page Elements"
         End Try
     End Sub
+
+    ' Shows a report in a modal dialog, in a read-only, scrollable, monospaced box.
+    Private Sub ShowInspectionDialog(title As String, text As String)
+        Using dialog As New Form With {.Text = title, .Width = 800, .Height = 600, .StartPosition = FormStartPosition.CenterParent}
+            dialog.Controls.Add(New TextBox With {
+                .Dock = DockStyle.Fill, .Multiline = True, .ReadOnly = True, .WordWrap = False,
+                .ScrollBars = ScrollBars.Both, .Font = New Font(FontFamily.GenericMonospace, 9.0F),
+                .Lines = text.Split(ControlChars.Lf)})
+            dialog.ShowDialog(Me)
+        End Using
+    End Sub
 End Class

@@ -86,7 +86,7 @@ Partial Public Class APT
         Panel2.Height = 70
 
         ' 2. Container for Row 1
-        Dim p1 As New Panel With {.Dock = DockStyle.Top, .Height = 35}
+        Dim p1 As New Panel With {.Dock = DockStyle.Top, .Height = 35, .Width = Panel2.Width}
         btnBack = New Button With {.Text = "<", .Width = 30, .Left = 5, .Top = 5}
         btnForward = New Button With {.Text = ">", .Width = 30, .Left = 40, .Top = 5}
         btnRefresh = New Button With {.Text = "↻", .Width = 30, .Left = 75, .Top = 5}
@@ -112,6 +112,118 @@ Partial Public Class APT
         Panel2.Controls.Add(bookmarkBar)
         Me.Controls.Add(Panel2)
 
+    End Sub
+
+
+    Private Async Sub APT_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        SetupTopPanelControls()
+        SetupTabContextMenu()
+
+        mainSplitContainer = New SplitContainer With {.Dock = DockStyle.Fill, .FixedPanel = FixedPanel.Panel1}
+        TBdate = New TextBox With {.Dock = DockStyle.Top, .Text = DateTime.Today.ToString("dd-MM-yyyy")}
+        btnBillsPost = New Button With {.Dock = DockStyle.Top, .Height = 35, .Text = "Bills Post"}
+        btnSaveArt = New Button With {.Dock = DockStyle.Top, .Height = 35, .Text = "Save-BOArticles"}
+        btnInspectPage = New Button With {.Dock = DockStyle.Top, .Height = 35, .Text = "Inspect Page Elements"}
+        btnInspectCloseBag = New Button With {.Dock = DockStyle.Top, .Height = 35, .Text = "Inspect Close Bag"}
+        ' Top-docked controls stack in reverse order of adding.
+        mainSplitContainer.Panel1.Controls.AddRange({btnInspectCloseBag, btnInspectPage, btnSaveArt, btnBillsPost, TBdate})
+
+        tabControlMain = New TabControl With {.Dock = DockStyle.Fill}
+        btnNewTabOnStrip = New Button With {.Text = "+", .Width = 25, .Height = 22, .Top = 0, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
+        btnNewTabOnStrip.Left = mainSplitContainer.Panel2.Width - btnNewTabOnStrip.Width
+        mainSplitContainer.Panel2.Controls.AddRange({btnNewTabOnStrip, tabControlMain})
+        Panel1.Controls.Add(mainSplitContainer)
+        mainSplitContainer.SplitterDistance = 200
+
+        sharedEnv = Await CoreWebView2Environment.CreateAsync()
+        Await AddNewTab()
+    End Sub
+
+    Private Async Function AddNewTab(Optional url As String = "about:blank") As Task
+        Dim page As New TabPage("New Tab")
+        Dim view As New WebView2 With {.Dock = DockStyle.Fill}
+        page.Controls.Add(view)
+        tabControlMain.TabPages.Add(page)
+        tabControlMain.SelectedTab = page
+
+        Await view.EnsureCoreWebView2Async(sharedEnv)
+        AddHandler view.CoreWebView2.NavigationCompleted,
+            Sub(s, e)
+                page.Text = view.CoreWebView2.DocumentTitle
+                If view Is GetCurrentWebView() Then txtAddress.Text = view.CoreWebView2.Source
+            End Sub
+        view.CoreWebView2.Navigate(url)
+    End Function
+
+    Private Async Function DuplicateTab() As Task
+        Dim curr = GetCurrentWebView()
+        If curr Is Nothing OrElse curr.CoreWebView2 Is Nothing Then Return
+        Await AddNewTab(curr.CoreWebView2.Source)
+    End Function
+
+    Private Sub CloseCurrentTab()
+        If tabControlMain.SelectedTab IsNot Nothing Then CloseTab(tabControlMain.SelectedTab)
+    End Sub
+
+    Private Sub CloseOtherTabs()
+        For Each page In tabControlMain.TabPages.Cast(Of TabPage)().Where(Function(p) p IsNot tabControlMain.SelectedTab).ToList()
+            CloseTab(page)
+        Next
+    End Sub
+
+    ' Disposing the page disposes its WebView2 too.
+    Private Sub CloseTab(page As TabPage)
+        tabControlMain.TabPages.Remove(page)
+        page.Dispose()
+    End Sub
+
+    Private Sub tabControlMain_MouseDown(sender As Object, e As MouseEventArgs) Handles tabControlMain.MouseDown
+        If e.Button <> MouseButtons.Right Then Return
+        For i As Integer = 0 To tabControlMain.TabCount - 1
+            If tabControlMain.GetTabRect(i).Contains(e.Location) Then
+                tabControlMain.SelectedIndex = i
+                tabContextMenu.Show(tabControlMain, e.Location)
+                Return
+            End If
+        Next
+    End Sub
+
+    Private Async Sub btnNewTab_Click(sender As Object, e As EventArgs) Handles btnNewTabTop.Click, btnNewTabOnStrip.Click
+        Await AddNewTab()
+    End Sub
+
+    Private Sub txtAddress_KeyDown(sender As Object, e As KeyEventArgs) Handles txtAddress.KeyDown
+        If e.KeyCode <> Keys.Enter Then Return
+        e.SuppressKeyPress = True
+        Dim url As String = txtAddress.Text.Trim()
+        If url = "" Then Return
+        If Not url.Contains("://") Then url = "https://" & url
+        NavigateCurrentOrNew(url)
+    End Sub
+
+    Private Sub btnBack_Click(sender As Object, e As EventArgs) Handles btnBack.Click
+        ActiveWebView?.CoreWebView2?.GoBack()
+    End Sub
+
+    Private Sub btnForward_Click(sender As Object, e As EventArgs) Handles btnForward.Click
+        ActiveWebView?.CoreWebView2?.GoForward()
+    End Sub
+
+    Private Sub btnRefresh_Click(sender As Object, e As EventArgs) Handles btnRefresh.Click
+        ActiveWebView?.CoreWebView2?.Reload()
+    End Sub
+
+    ' Reads bookmarks.json from the program's folder; each folder becomes a drop-down button.
+    Private Sub PopulateBookmarks()
+        Dim json As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bookmarks.json"))
+        ActiveBookmarks = New JavaScriptSerializer().Deserialize(Of List(Of BookmarkFolder))(json)
+        For Each folder In ActiveBookmarks
+            Dim folderButton As New ToolStripDropDownButton(folder.Name, CreateFolderIcon(ColorTranslator.FromHtml(folder.Color)))
+            For Each link In folder.Links
+                AddBookmarkItem(folderButton, link.Split("|"c)(0), link)
+            Next
+            bookmarkBar.Items.Add(folderButton)
+        Next
     End Sub
 
 
