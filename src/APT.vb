@@ -129,7 +129,7 @@ Partial Public Class APT
         mainSplitContainer.Panel1.Controls.AddRange({btnInspectCloseBag, btnInspectPage, btnSaveArt, btnBillsPost, TBdate})
 
         tabControlMain = New TabControl With {.Dock = DockStyle.Fill}
-        btnNewTabOnStrip = New Button With {.Text = "+", .Width = 25, .Height = 22, .Top = 0, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
+        btnNewTabOnStrip = New Button With {.Text = "+", .Width = 25, .Height = 22, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
         btnNewTabOnStrip.Left = mainSplitContainer.Panel2.Width - btnNewTabOnStrip.Width
         mainSplitContainer.Panel2.Controls.AddRange({btnNewTabOnStrip, tabControlMain})
         Panel1.Controls.Add(mainSplitContainer)

@@ -73,6 +73,7 @@ Namespace Microsoft.Web.WebView2.Core
         Private ReadOnly ui As SynchronizationContext = SynchronizationContext.Current
         Private url As String = "about:blank"
         Private title As String = ""
+        Friend Closed As Boolean
 
         Public Event NavigationCompleted As EventHandler(Of CoreWebView2NavigationCompletedEventArgs)
 
@@ -144,8 +145,8 @@ Namespace Microsoft.Web.WebView2.Core
                                            End Function)
         End Function
 
-        ' Navigates off the UI thread, then raises NavigationCompleted on it. A failed load keeps
-        ' the address it was sent to.
+        ' Navigates off the UI thread, then raises NavigationCompleted on it unless the control has
+        ' closed meanwhile. A failed load keeps the address it was sent to.
         Private Sub Go(navigation As Action(Of ChromeDriver), target As String)
             Task.Run(Sub()
                          Try
@@ -156,7 +157,7 @@ Namespace Microsoft.Web.WebView2.Core
                          Catch ex As WebDriverException
                              If target IsNot Nothing Then url = target
                          End Try
-                         ui.Post(Sub(state) RaiseEvent NavigationCompleted(Me, New CoreWebView2NavigationCompletedEventArgs()), Nothing)
+                         ui.Post(Sub(state) If Not Closed Then RaiseEvent NavigationCompleted(Me, New CoreWebView2NavigationCompletedEventArgs()), Nothing)
                      End Sub)
         End Sub
     End Class
@@ -192,6 +193,7 @@ Namespace Microsoft.Web.WebView2.WinForms
         ' Closes the control's tab; the browser quits with the environment's last one.
         Protected Overrides Sub Dispose(disposing As Boolean)
             If disposing AndAlso _CoreWebView2 IsNot Nothing Then
+                _CoreWebView2.Closed = True
                 _CoreWebView2.Environment.CloseTab(_CoreWebView2.Window)
                 _CoreWebView2 = Nothing
             End If
