@@ -79,7 +79,7 @@ Namespace Microsoft.Web.WebView2.Core
 
         Friend Sub New(environment As CoreWebView2Environment, window As String)
             Me.Environment = environment
-            Me.window = window
+            Me.Window = window
         End Sub
 
         Public ReadOnly Property Environment As CoreWebView2Environment
@@ -135,7 +135,7 @@ Namespace Microsoft.Web.WebView2.Core
 
         ' Keeps the tab's address and title as of its last call.
         Private Function InTab(Of T)(work As Func(Of ChromeDriver, T)) As T
-            Return Environment.Run(window, Function(d)
+            Return Environment.Run(Window, Function(d)
                                                Try
                                                    Return work(d)
                                                Finally
