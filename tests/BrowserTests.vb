@@ -21,14 +21,12 @@ Public Class BrowserTests
             Open(app, PageUrl("bills.html"), "Bill Entry")
             Assert.Equal(PageUrl("bills.html"), AddressBox(app).Text)
 
-            AddressBox(app).Text = "  "
-            Raise(AddressBox(app), "OnKeyDown", New KeyEventArgs(Keys.Enter))
+            TypeAddress(app, "  ")
             Application.DoEvents()
             Assert.Equal(1, Tabs(app).TabCount)
             Assert.Equal("Bill Entry", Tabs(app).SelectedTab.Text)
 
-            AddressBox(app).Text = "example.invalid"
-            Raise(AddressBox(app), "OnKeyDown", New KeyEventArgs(Keys.Enter))
+            TypeAddress(app, "example.invalid")
             WaitUntil(Function() AddressBox(app).Text.StartsWith("https://example.invalid"))
             Assert.Equal(1, Tabs(app).TabCount)
         End Using

@@ -58,10 +58,15 @@ Public Module Ui
         GetType(Control).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {args})
     End Sub
 
-    ' Types the address, presses Enter, and waits for the tab to show the page's title.
-    Public Sub Open(app As Form, url As String, title As String)
-        AddressBox(app).Text = url
+    ' Types the text into the address box and presses Enter.
+    Public Sub TypeAddress(app As Form, text As String)
+        AddressBox(app).Text = text
         Raise(AddressBox(app), "OnKeyDown", New KeyEventArgs(Keys.Enter))
+    End Sub
+
+    ' Opens the address and waits for the tab to show the page's title.
+    Public Sub Open(app As Form, url As String, title As String)
+        TypeAddress(app, url)
         WaitUntil(Function() Tabs(app).SelectedTab.Text = title)
     End Sub
 
