@@ -39,8 +39,7 @@ Partial Public Class APT
                     MessageBox.Show("The bill page did not become ready. " & posted & " bill(s) posted.", "APT Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return
                 End If
-                Await ProcessSingleBill(web, bill("Remarks"), bill("GLCode"), bill("Amount"))
-                posted += 1
+                If Await ProcessSingleBill(web, bill("Remarks"), bill("GLCode"), bill("Amount")) Then posted += 1
             Next
             MessageBox.Show(posted & " bill(s) posted.", "APT Notice", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
@@ -54,9 +53,9 @@ Partial Public Class APT
     ''' <summary>
     ''' Runs the steps as separate scripts. ExecuteScriptAsync does not wait for the promise an
     ''' async function returns, so each Task.Delay must outlast the timers inside the script before
-    ''' it.
+    ''' it. Returns whether Submit was clicked, as a bill is not posted without it.
     ''' </summary>
-    Private Async Function ProcessSingleBill(web As WebView2, remarksText As String, glCode As String, amountText As String) As Task
+    Private Async Function ProcessSingleBill(web As WebView2, remarksText As String, glCode As String, amountText As String) As Task(Of Boolean)
 
         Dim setRemarksScript As String = "
         (async function() {
@@ -108,7 +107,8 @@ Partial Public Class APT
 
             let dropdownItem = Array.from(document.querySelectorAll('div, li, span, p, a, mat-option, button')).find(el => {
                 let txt = (el.innerText || '').trim();
-                return txt.startsWith('" & EscapeJsText(glCode) & "') && el.id !== 'glcode';
+                let childMatches = Array.from(el.children).some(c => (c.innerText || '').trim().startsWith('" & EscapeJsText(glCode) & "'));
+                return txt.startsWith('" & EscapeJsText(glCode) & "') && el.id !== 'glcode' && !childMatches;
             });
             if (dropdownItem) {
                 dropdownItem.click();
@@ -168,6 +168,7 @@ Partial Public Class APT
         "
             Await web.CoreWebView2.ExecuteScriptAsync(claimScript)
         End If
+        Return submitted
     End Function
 
     ''' <summary>
@@ -209,8 +210,8 @@ Partial Public Class APT
             let firstSelect = selects.length > 0 ? selects[0] : null;
             let isSelectAvailable = firstSelect && !firstSelect.disabled;
 
-            let loader = document.querySelector('.spinner, .loading, [class*=""spinner""], [class*=""loading""]');
-            let isSpinning = loader !== null && loader.offsetWidth > 0;
+            let loaders = Array.from(document.querySelectorAll('.spinner, .loading, [class*=""spinner""], [class*=""loading""]'));
+            let isSpinning = loaders.some(l => l.offsetWidth > 0);
 
             return isSelectAvailable && !isSpinning;
         })();
@@ -237,9 +238,9 @@ Partial Public Class APT
             ' Page ranges use the print-dialog format, for example "1-3,5".
             settings.PageRanges = pageRange
             settings.ShouldPrintHeaderAndFooter = False
-            Await web.CoreWebView2.PrintAsync(settings)
+            If Await web.CoreWebView2.PrintAsync(settings) <> CoreWebView2PrintStatus.Succeeded Then pdfPrinted = True
         Catch ex As Exception
-            ' If PrintAsync throws, the page's own print dialog is used instead.
+            ' If PrintAsync throws or does not succeed, the page's own print dialog is used instead.
             pdfPrinted = True
         End Try
 

@@ -85,8 +85,8 @@ Partial Public Class APT
 
             btnSaveArt.Text = "Opening Modal..."
 
-            ' The synthetic pointer and mouse events go to the inner wrapper, and a native click
-            ' goes to the button. This way handlers bound to either element get triggered.
+            ' The synthetic pointer and mouse button events go to the inner wrapper, and the one
+            ' click is the native click on the button, so the page's save handler runs once.
             Dim jsClickSave As String = "
         (function() {
             let bodyTxt = (document.body.innerText || '').toLowerCase();
@@ -107,7 +107,7 @@ Partial Public Class APT
                 saveBtn.scrollIntoView({ block: 'center' });
                 saveBtn.focus();
                 let clickTarget = saveBtn.querySelector('.mat-button-wrapper, span') || saveBtn;
-                ['pointerdown', 'mousedown', 'mouseup', 'click'].forEach(evt => {
+                ['pointerdown', 'mousedown', 'mouseup'].forEach(evt => {
                     clickTarget.dispatchEvent(new MouseEvent(evt, { bubbles: true, cancelable: true, view: window, buttons: 1 }));
                 });
                 if (typeof saveBtn.click === 'function') saveBtn.click();
@@ -157,13 +157,13 @@ Partial Public Class APT
             if (saveBtn) {
                 saveBtn.focus();
                 
-                ['pointerdown', 'mousedown', 'mouseup', 'click'].forEach(evt => {
+                ['pointerdown', 'mousedown', 'mouseup'].forEach(evt => {
                     saveBtn.dispatchEvent(new MouseEvent(evt, { bubbles: true, cancelable: true, view: window, buttons: 1 }));
                 });
 
                 let innerTarget = saveBtn.querySelector('*') || saveBtn;
                 if (innerTarget !== saveBtn) {
-                    ['pointerdown', 'mousedown', 'mouseup', 'click'].forEach(evt => {
+                    ['pointerdown', 'mousedown', 'mouseup'].forEach(evt => {
                         innerTarget.dispatchEvent(new MouseEvent(evt, { bubbles: true, cancelable: true, view: window, buttons: 1 }));
                     });
                 }
@@ -231,13 +231,13 @@ Partial Public Class APT
                 printBtn.scrollIntoView({ block: 'center' });
                 printBtn.focus();
 
-                ['pointerdown', 'mousedown', 'mouseup', 'click'].forEach(evt => {
+                ['pointerdown', 'mousedown', 'mouseup'].forEach(evt => {
                     printBtn.dispatchEvent(new MouseEvent(evt, { bubbles: true, cancelable: true, view: window, buttons: 1 }));
                 });
 
                 let innerTarget = printBtn.querySelector('.mat-button-wrapper, span') || printBtn;
                 if (innerTarget !== printBtn) {
-                    ['pointerdown', 'mousedown', 'mouseup', 'click'].forEach(evt => {
+                    ['pointerdown', 'mousedown', 'mouseup'].forEach(evt => {
                         innerTarget.dispatchEvent(new MouseEvent(evt, { bubbles: true, cancelable: true, view: window, buttons: 1 }));
                     });
                 }

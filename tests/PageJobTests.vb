@@ -38,7 +38,8 @@ Public Class PageJobTests
         Dim today = DateTime.Today.ToString("dd-MM-yyyy")
         WriteBills("{""Date"":""" & today & """,""Remarks"":""Stationery"",""GLCode"":""4101"",""Amount"":""250""}," &
                    "{""Date"":""01-01-2020"",""Remarks"":""Old"",""GLCode"":""4999"",""Amount"":""1""}," &
-                   "{""Date"":""" & today & """,""Remarks"":""Tea 'n' snacks"",""GLCode"":""4102"",""Amount"":""80""}")
+                   "{""Date"":""" & today & """,""Remarks"":""Tea 'n' snacks"",""GLCode"":""4102"",""Amount"":""80""}," &
+                   "{""Date"":""" & today & """,""Remarks"":""No such code"",""GLCode"":""9999"",""Amount"":""5""}")
         Try
             Using app = StartApp(), dialogs As New Dialogs("OK")
                 Open(app, PageUrl("bills.html"), "Bill Entry")
