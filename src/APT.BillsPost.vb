@@ -1,4 +1,3 @@
-Imports System.Security.Cryptography
 Imports System.Web.Script.Serialization
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
@@ -57,7 +56,7 @@ Partial Public Class APT
     ''' </summary>
     Private Async Function ProcessSingleBill(web As WebView2, remarksText As String, glCode As String, amountText As String) As Task(Of Boolean)
 
-        Dim setRemarksScript As String = "
+        Dim setPaymentAndGlScript As String = "
         (async function() {
             function triggerEvents(el) {
                 if (!el) return;
@@ -91,7 +90,7 @@ Partial Public Class APT
             }
         })();
     "
-        Await web.CoreWebView2.ExecuteScriptAsync(setRemarksScript)
+        Await web.CoreWebView2.ExecuteScriptAsync(setPaymentAndGlScript)
         ' Allows for the 600 ms of in-script waits, plus time for the GL suggestion list to load.
         Await Task.Delay(4000)
 
