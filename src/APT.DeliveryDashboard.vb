@@ -1,10 +1,11 @@
 Imports System.Text.RegularExpressions
+Imports Microsoft.Web.WebView2.WinForms
 
 Partial Public Class APT
     Inherits System.Windows.Forms.Form
 
     Private Async Sub btnSaveArt_Click(sender As Object, e As EventArgs) Handles btnSaveArt.Click
-        Dim web As Microsoft.Web.WebView2.WinForms.WebView2 = ActiveWebView
+        Dim web As WebView2 = ActiveWebView
 
         ' These early exits come before the button is disabled, so nothing needs restoring.
         If web Is Nothing OrElse web.CoreWebView2 Is Nothing Then Return
@@ -57,7 +58,7 @@ Partial Public Class APT
             ' JSON.stringify arrives wrapped in quotes with its inner quotes escaped. Trimming the
             ' outer quotes and whitespace and then unescaping gives plain JSON; for example
             ' "{\"boName\":\"X\"}" becomes {"boName":"X"}.
-            Dim cleanJson As String = resultJson.Trim(ControlChars.Quote, " "c, vbCr(0), vbLf(0)).Replace("\""", """")
+            Dim cleanJson As String = resultJson.Trim(ControlChars.Quote, " "c, ControlChars.Cr, ControlChars.Lf).Replace("\""", """")
             Dim selectedBo As String = ""
             ' This text is shown in the confirmation if the page has no count element.
             Dim countText As String = "Count of Article : 0"
@@ -177,10 +178,8 @@ Partial Public Class APT
 
             Dim modalClickResult As String = Await web.CoreWebView2.ExecuteScriptAsync(jsClickSaveModal)
 
-            Dim modalClickResultStr As String = modalClickResult
-
-            If Not modalClickResultStr.Contains("SUCCESS") Then
-                MessageBox.Show("Failed to trigger Save inside the popup modal. Result: " & modalClickResultStr, "APT Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            If Not modalClickResult.Contains("SUCCESS") Then
+                MessageBox.Show("Failed to trigger Save inside the popup modal. Result: " & modalClickResult, "APT Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End If
 
@@ -274,7 +273,7 @@ Partial Public Class APT
     ''' placed unescaped inside a single-quoted script literal, so it must not contain a single
     ''' quote or a backslash.
     ''' </summary>
-    Private Async Function WaitForAndClickButton(web As Microsoft.Web.WebView2.WinForms.WebView2, buttonText As String, timeoutSeconds As Integer) As Task(Of Boolean)
+    Private Async Function WaitForAndClickButton(web As WebView2, buttonText As String, timeoutSeconds As Integer) As Task(Of Boolean)
         Dim js As String = "
         (function() {
             let btns = Array.from(document.querySelectorAll('button, input[type=""button""], input[type=""submit""]'));
@@ -301,7 +300,7 @@ Partial Public Class APT
     ''' ancestors that have a class, an id, or a dialog/modal tag. It also collects elements whose
     ''' text contains either popup phrase.
     ''' </summary>
-    Private Async Function InspectPageButtons(web As Microsoft.Web.WebView2.WinForms.WebView2) As Task
+    Private Async Function InspectPageButtons(web As WebView2) As Task
         If web Is Nothing OrElse web.CoreWebView2 Is Nothing Then Return
 
         Dim script As String = "
